@@ -98,7 +98,7 @@ Public Class Form1
 
   Private Sub DownloadAccessRuntime(installerPath As String)
     Try
-      Dim downloadUrl As String = "https://downloads.example/descargas/AccessRuntime2010.exe"
+      Dim downloadUrl As String = My.Settings.DownloadUrl
 
       Dim webClient As New System.Net.WebClient()
       webClient.DownloadFile(downloadUrl, installerPath)
