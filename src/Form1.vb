@@ -64,16 +64,17 @@ Public Class Form1
         }
 
     For Each key In registryPaths
-      Dim registryKey As RegistryKey = Registry.LocalMachine.OpenSubKey(key)
-      If registryKey IsNot Nothing Then
-        Dim installFolder As String = registryKey.GetValue("Path", String.Empty).ToString()
-        If Not String.IsNullOrEmpty(installFolder) Then
-          Dim accessExePath As String = System.IO.Path.Combine(installFolder, "MSACCESS.EXE")
-          If System.IO.File.Exists(accessExePath) Then
-            Return accessExePath
+      Using registryKey As RegistryKey = Registry.LocalMachine.OpenSubKey(key)
+        If registryKey IsNot Nothing Then
+          Dim installFolder As String = registryKey.GetValue("Path", String.Empty).ToString()
+          If Not String.IsNullOrEmpty(installFolder) Then
+            Dim accessExePath As String = System.IO.Path.Combine(installFolder, "MSACCESS.EXE")
+            If System.IO.File.Exists(accessExePath) Then
+              Return accessExePath
+            End If
           End If
         End If
-      End If
+      End Using
     Next
 
     Return String.Empty
