@@ -1,4 +1,4 @@
-'Tests of tordenix's jobs. Each job runs in a folder and a registry (MONO_REGISTRY_PATH) of its own, into which
+'Tests of tordenix. Each case runs in a folder and a registry (MONO_REGISTRY_PATH) of its own, into which
 'tordenix.exe, this program and the Access stand-in AccessRuntime2010.exe are copied. Form1 runs in a process of
 'its own ("form"), which answers its message boxes in turn and prints each as "[caption] text".
 Module Tests
