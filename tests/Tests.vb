@@ -32,7 +32,7 @@ Module Tests
     folder = NewFolder(True)
     output = Run(folder, "tests.exe", "form", "Cancel")
     Check("Access ausente y cancelado: nada se descarga", output, "[Descarga de Access Runtime]", "[Cancelado]", "cerrado: True")
-    Report("Access ausente y cancelado: sin instalador", File.Exists(InstallerPath(folder)) = False, output)
+    Report("Access ausente y cancelado: sin instalador", Not File.Exists(InstallerPath(folder)), output)
 
     folder = NewFolder(True)
     Directory.CreateDirectory(Path.Combine(folder, "Office16"))
